@@ -106,7 +106,7 @@ Public Class wcForeign
     ''' </summary>
     Public SymbolPrefixForeignIndex As String = ""  'SymbolPrefixForeignIndex
     Dim oMsg As New OnlineAsset.Libraries.BroadcastMsg.Message
-    Public oGlobalCulture As New System.Globalization.CultureInfo("eb-GB")
+    Public oGlobalCulture As New System.Globalization.CultureInfo("en-GB")
 
 #Region "Event Interface"
 
@@ -522,7 +522,7 @@ Public Class wcForeign
 
             'หุ้นต่างประเทศ Foreign Index
             If oMsg.MsgType = "FRIDX" AndAlso bForIdxAuth Then
-                oChkSym = oMsg.GetValue(Message.FOREIGN_FRIDX.Symbol)
+                oChkSym = oMsg.GetValue(QuoteField.Symbol)
                 ' Rows 2 to Rows are data rows; row 1 is the header added by SetHeadTableFormat.
                 ' The first row whose trimmed symbol matches is updated and the method returns. A
                 ' symbol listed twice only updates its first row, and a symbol not in the grid is
@@ -536,15 +536,15 @@ Public Class wcForeign
                     If SymbolInGrid = Replace(oChkSym, SymbolPrefixForeignIndex, "") Then
                         With Symbol
                             'รับข้อมูล Symbol Foreign Index ห้ามเอา Symbol ไปผูกกับ Symbol จาก ข่าว (IU)
-                            .Symbol = oMsg.GetValue(Message.FOREIGN_FRIDX.Symbol)
-                            .Prev = ChkVal(oMsg.GetValue(Message.FOREIGN_FRIDX.Prev)) 'บอก %Chg ไม่ได้
-                            .Open = ChkVal(oMsg.GetValue(Message.FOREIGN_FRIDX.Open))
-                            .High = ChkVal(oMsg.GetValue(Message.FOREIGN_FRIDX.High))
-                            .Low = ChkVal(oMsg.GetValue(Message.FOREIGN_FRIDX.Low))
-                            .Close = ChkVal(oMsg.GetValue(Message.FOREIGN_FRIDX.Close))
-                            .Chg = ChkVal(oMsg.GetValue(Message.FOREIGN_FRIDX.Chg))
-                            .PChg = ChkVal(oMsg.GetValue(Message.FOREIGN_FRIDX.PChg))
-                            .Time = oMsg.GetValue(Message.FOREIGN_FRIDX.Time)
+                            .Symbol = oMsg.GetValue(QuoteField.Symbol)
+                            .Prev = ChkVal(oMsg.GetValue(QuoteField.Prev)) 'บอก %Chg ไม่ได้
+                            .Open = ChkVal(oMsg.GetValue(QuoteField.Open))
+                            .High = ChkVal(oMsg.GetValue(QuoteField.High))
+                            .Low = ChkVal(oMsg.GetValue(QuoteField.Low))
+                            .Close = ChkVal(oMsg.GetValue(QuoteField.Close))
+                            .Chg = ChkVal(oMsg.GetValue(QuoteField.Change))
+                            .PChg = ChkVal(oMsg.GetValue(QuoteField.PercentChange))
+                            .Time = oMsg.GetValue(QuoteField.Time)
                             Try
                                 .Time = Format(CDate(.Time), "HH:mm:ss")
                             Catch ex As Exception
@@ -559,7 +559,7 @@ Public Class wcForeign
                             ' Putting the formatted text back into a Double rounds both sides to
                             ' two decimals. Changes below display precision do not flash: a close
                             ' of 1234.567 against a shown 1234.571 gives 1234.57 on both sides.
-                            DoubleVal = CDbl(ChkVal(oMsg.GetValue(Message.FOREIGN_FRIDX.Close))) : DoubleVal = DoubleVal.ToString("#,##0.00")
+                            DoubleVal = CDbl(ChkVal(oMsg.GetValue(QuoteField.Close))) : DoubleVal = DoubleVal.ToString("#,##0.00")
                             DoubleCompValue = CDbl(ChkVal(oGridIndex.TextMatrix(iRow, 6))) : DoubleCompValue = DoubleCompValue.ToString("#,##0.00")
                             If DoubleCompValue <> DoubleVal AndAlso m_Flash AndAlso m_ForeignType = ForeignType.ForeignIndex Then
                                 GetDC()
@@ -611,7 +611,7 @@ Public Class wcForeign
                 Exit Sub
                 'หุ้น Foreign Change
             ElseIf oMsg.MsgType = "FOREX" AndAlso bForExChgAuth Then
-                oChkSym = oMsg.GetValue(Message.FOREIGN_FOREX.Symbol)
+                oChkSym = oMsg.GetValue(QuoteField.Symbol)
                 For iRow = 2 To oGridExChg.Rows
                     SymbolInGrid = Trim(oGridExChg.TextMatrix(iRow, 1))
                     ArrValue = ""
@@ -620,15 +620,15 @@ Public Class wcForeign
                     If SymbolInGrid = oChkSym Then
                         With Symbol
                             'รับข้อมูล Symbol Foreign Change ห้ามเอา Symbol ไปผูกกับ Symbol จาก ข่าว (IU)
-                            .Symbol = oMsg.GetValue(Message.FOREIGN_FOREX.Symbol)
-                            .Prev = ChkVal(oMsg.GetValue(Message.FOREIGN_FOREX.Prev))
-                            .Open = ChkVal(oMsg.GetValue(Message.FOREIGN_FOREX.Open))
-                            .High = ChkVal(oMsg.GetValue(Message.FOREIGN_FOREX.High))
-                            .Low = ChkVal(oMsg.GetValue(Message.FOREIGN_FOREX.Low))
-                            .Close = ChkVal(oMsg.GetValue(Message.FOREIGN_FOREX.Close))
-                            .Chg = ChkVal(oMsg.GetValue(Message.FOREIGN_FOREX.Chg))
-                            .PChg = ChkVal(oMsg.GetValue(Message.FOREIGN_FOREX.PChg))
-                            .Time = oMsg.GetValue(Message.FOREIGN_FOREX.Time)
+                            .Symbol = oMsg.GetValue(QuoteField.Symbol)
+                            .Prev = ChkVal(oMsg.GetValue(QuoteField.Prev))
+                            .Open = ChkVal(oMsg.GetValue(QuoteField.Open))
+                            .High = ChkVal(oMsg.GetValue(QuoteField.High))
+                            .Low = ChkVal(oMsg.GetValue(QuoteField.Low))
+                            .Close = ChkVal(oMsg.GetValue(QuoteField.Close))
+                            .Chg = ChkVal(oMsg.GetValue(QuoteField.Change))
+                            .PChg = ChkVal(oMsg.GetValue(QuoteField.PercentChange))
+                            .Time = oMsg.GetValue(QuoteField.Time)
 
                             Try
                                 .Time = Format(CDate(.Time), "HH:mm:ss")
@@ -640,7 +640,7 @@ Public Class wcForeign
                             Call RefreshTextMatrixExchange(iRow, 3, CDbl(.Open).ToString("#,##0.0000"))
                             Call RefreshTextMatrixExchange(iRow, 4, CDbl(.High).ToString("#,##0.0000"))
                             Call RefreshTextMatrixExchange(iRow, 5, CDbl(.Low).ToString("#,##0.0000"))
-                            DoubleVal = CDbl(ChkVal(oMsg.GetValue(Message.FOREIGN_FOREX.Close))) : DoubleVal = DoubleVal.ToString("#,##0.0000")
+                            DoubleVal = CDbl(ChkVal(oMsg.GetValue(QuoteField.Close))) : DoubleVal = DoubleVal.ToString("#,##0.0000")
                             DoubleCompValue = CDbl(ChkVal(oGridExChg.TextMatrix(iRow, 6))) : DoubleCompValue = DoubleCompValue.ToString("#,##0.0000")
                             ' Same flash rule as the index grid, but compared at four decimals.
                             ' 1.23456 against a shown 1.23457 gives 1.2346 on both sides and does
@@ -684,22 +684,22 @@ Public Class wcForeign
                 Exit Sub
                 'หุ้น Commod
             ElseIf oMsg.MsgType = "COMMOD" AndAlso bForCommAuth Then
-                oChkSym = oMsg.GetValue(Message.FOREIGN_COMMOD.Symbol)
+                oChkSym = oMsg.GetValue(QuoteField.Symbol)
                 For iRow = 2 To oGridComm.Rows
                     SymbolInGrid = Trim(oGridComm.TextMatrix(iRow, 1))
                     ArrValue = ""
                     If SymbolInGrid = oChkSym Then
                         With Symbol
                             'รับข้อมูล Symbol Foreign COMMOD ห้ามเอา Symbol ไปผูกกับ Symbol จาก ข่าว (IU)
-                            .Symbol = oMsg.GetValue(Message.FOREIGN_COMMOD.Symbol)
-                            .Prev = ChkVal(oMsg.GetValue(Message.FOREIGN_COMMOD.Prev))
-                            .Open = ChkVal(oMsg.GetValue(Message.FOREIGN_COMMOD.Open))
-                            .High = ChkVal(oMsg.GetValue(Message.FOREIGN_COMMOD.High))
-                            .Low = ChkVal(oMsg.GetValue(Message.FOREIGN_COMMOD.Low))
-                            .Close = ChkVal(oMsg.GetValue(Message.FOREIGN_COMMOD.Close))
-                            .Chg = ChkVal(oMsg.GetValue(Message.FOREIGN_COMMOD.Chg))
-                            .PChg = ChkVal(oMsg.GetValue(Message.FOREIGN_COMMOD.PChg))
-                            .Time = oMsg.GetValue(Message.FOREIGN_COMMOD.Time)
+                            .Symbol = oMsg.GetValue(QuoteField.Symbol)
+                            .Prev = ChkVal(oMsg.GetValue(QuoteField.Prev))
+                            .Open = ChkVal(oMsg.GetValue(QuoteField.Open))
+                            .High = ChkVal(oMsg.GetValue(QuoteField.High))
+                            .Low = ChkVal(oMsg.GetValue(QuoteField.Low))
+                            .Close = ChkVal(oMsg.GetValue(QuoteField.Close))
+                            .Chg = ChkVal(oMsg.GetValue(QuoteField.Change))
+                            .PChg = ChkVal(oMsg.GetValue(QuoteField.PercentChange))
+                            .Time = oMsg.GetValue(QuoteField.Time)
                             Try
                                 .Time = Format(CDate(.Time), "HH:mm:ss")
                             Catch ex As Exception
@@ -711,7 +711,7 @@ Public Class wcForeign
                             Call RefreshTextMatrixCommod(iRow, 4, CDbl(.High).ToString("#,##0.00"))
                             Call RefreshTextMatrixCommod(iRow, 5, CDbl(.Low).ToString("#,##0.00"))
 
-                            DoubleVal = CDbl(ChkVal(oMsg.GetValue(Message.FOREIGN_COMMOD.Close))) : DoubleVal = DoubleVal.ToString("#,##0.00")
+                            DoubleVal = CDbl(ChkVal(oMsg.GetValue(QuoteField.Close))) : DoubleVal = DoubleVal.ToString("#,##0.00")
                             DoubleCompValue = CDbl(ChkVal(oGridComm.TextMatrix(iRow, 6))) : DoubleCompValue = DoubleCompValue.ToString("#,##0.00")
                             ' Same flash rule at two decimals, and only while the commodity grid
                             ' is shown.
@@ -897,6 +897,18 @@ Public Class wcForeign
             RaiseEvent SendErrorMsg("Function FormatDateForDateTimeServer ", ex.Message)
         End Try
         Return StrChkTime
+    End Function
+
+    ''' <summary>
+    ''' The date in the text as yyyy-MM-dd, read with oGlobalCulture (day first); text that is no
+    ''' date comes back as it is.
+    ''' </summary>
+    Private Function NormalizeFormatDate(ByVal strDate As String) As String
+        Dim dtDate As Date
+        If Date.TryParse(strDate, oGlobalCulture, Globalization.DateTimeStyles.None, dtDate) Then
+            Return dtDate.ToString("yyyy-MM-dd")
+        End If
+        Return strDate
     End Function
 
     ''' <summary>
