@@ -2536,6 +2536,9 @@ Public Class wcForeign
                 PictureBox1.Cursor = Cursors.Default
 
                 Exit Sub
+            ElseIf Row > 1 AndAlso Col = 11 AndAlso m_ForeignType = ForeignType.ForeignIndex Then
+                PictureBox1.Cursor = Cursors.Default
+                Exit Sub
             End If
 
         Catch ex As Exception
