@@ -68,6 +68,8 @@ Public Class ViewTests
             H.Mouse("OnMouseUp", G, 5, 11)
             Assert.Equal({"Activated", "OpenWith DJI", "Drag DJI Red", "Activated", "OpenWith ",
                           "DoubleClickColumn DJI 3 6", "OpenReference www.dji.example"}, H.Events)
+            ' below the last row there is no cell
+            Assert.False(G.OnMouseDown(5, H.Quotes.PictureBox.Height - 1))
         End Using
     End Sub
 
