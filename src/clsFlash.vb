@@ -1,12 +1,12 @@
 ''' <summary>
 ''' Flashes one grid cell once: the cell takes the flash colour at once, and ActiveFlash, the
-''' handler of the timer that DataIn starts, puts back the back colour and stops that timer.
+''' handler of the timer that DataIn starts, puts back the back colour and stops that timer. The
+''' end draws on the grid's current Graphics: GetDC disposes the one the flash began with.
 ''' </summary>
 Public Class clsFlash
     Private m_Grid As clsGridList.clsGridList
     Private m_Row, m_Col As Integer
     Private m_BackColor As Color
-    Private m_gDC As Graphics
     ''' <summary>
     ''' The timer raises Elapsed on a pool thread, so the redraw is posted back to the thread that
     ''' made the flash, which draws the grid.
@@ -18,7 +18,6 @@ Public Class clsFlash
         m_Row = Row
         m_Col = Col
         m_BackColor = BackColor
-        m_gDC = gDC
         m_Context = Threading.SynchronizationContext.Current
         m_Grid.BackColorMatrix(Row, Col) = FlashColor
         m_Grid.DrawCell(Row, Col, gDC)
@@ -35,6 +34,6 @@ Public Class clsFlash
 
     Private Sub EndFlash(ByVal State As Object)
         m_Grid.BackColorMatrix(m_Row, m_Col) = m_BackColor
-        m_Grid.DrawCell(m_Row, m_Col, m_gDC)
+        m_Grid.DrawCell(m_Row, m_Col, m_Grid.gDC)
     End Sub
 End Class

@@ -179,7 +179,7 @@ Namespace clsGridList
         End Property
 
         Private Sub SetFont()
-            If m_FontName <> "" AndAlso m_FontSize > 0 Then m_Font = New Font(m_FontName, m_FontSize)
+            If m_FontName <> "" AndAlso m_FontSize > 0 Then m_Font.Dispose() : m_Font = New Font(m_FontName, m_FontSize)
         End Sub
 
         ''' <summary>

@@ -1015,6 +1015,9 @@ Public Class wcForeign
         ' grids. Every redraw path calls this first, so drawing goes to the current handle. It
         ' must run before SetMinColumnWidth, which measures text with these objects.
         Try
+            If gDCIndex IsNot Nothing Then gDCIndex.Dispose()
+            If gDCExChg IsNot Nothing Then gDCExChg.Dispose()
+            If gDCComm IsNot Nothing Then gDCComm.Dispose()
             gDCIndex = Graphics.FromHwnd(PictureBox1.Handle)
             gDCExChg = Graphics.FromHwnd(PictureBox2.Handle)
             gDCComm = Graphics.FromHwnd(PictureBox3.Handle)
@@ -1684,6 +1687,7 @@ Public Class wcForeign
             RaiseEvent SendErrorMsg("Sub SetMinColumnWidth ", ex.Message)
         Finally
             Size = Nothing
+            Font.Dispose()
         End Try
     End Sub
 
