@@ -503,7 +503,6 @@ Public Class wcForeign
         Dim ArrValue As String
         Dim Symbol As clsSymbol
         Dim oChkSym As String
-        Dim bChkColor As Boolean
         Try
             ' Empty text returns at once. So does any message that arrives before AddDataToGrid
             ' sets FlagGetWsComplete, because the rows it would update do not exist yet.
@@ -594,7 +593,6 @@ Public Class wcForeign
                             ' updates. A cell holding zero shows NoChgColor instead of being
                             ' compared with Prev.
                             For intCol = 3 To 6
-                                bChkColor = True
                                 DoubleCompValue = .Prev
                                 ArrValue = oGridIndex.TextMatrix(iRow, intCol)
                                 If CDbl(ArrValue) = 0 Then
@@ -667,7 +665,6 @@ Public Class wcForeign
                             RefreshFontColorExchange(iRow, 8, KeyColor)
 
                             For intCol = 3 To 6
-                                bChkColor = True
                                 DoubleCompValue = .Prev
                                 ArrValue = oGridExChg.TextMatrix(iRow, intCol)
                                 If CDbl(ArrValue) = 0 Then
@@ -738,7 +735,6 @@ Public Class wcForeign
                             RefreshFontColorCommod(iRow, 8, KeyColor)
 
                             For intCol = 3 To 6
-                                bChkColor = True
                                 DoubleCompValue = .Prev
                                 ArrValue = oGridComm.TextMatrix(iRow, intCol)
                                 If CDbl(ArrValue) = 0 Then
@@ -853,7 +849,6 @@ Public Class wcForeign
                             RefreshFontColorIndex(iRow, 8, KeyColor)
 
                             For intCol = 3 To 6
-                                bChkColor = True
                                 DoubleCompValue = .Prev
                                 ArrValue = oGridIndex.TextMatrix(iRow, intCol)
                                 If IsNumeric(ArrValue) Then
@@ -880,7 +875,6 @@ Public Class wcForeign
     End Sub
 
     Public Function FormatDateForDateTimeServer(ByVal strTempDate As String, ByVal strFormat As String) As String
-        Dim iRow As Integer
         Dim StrChkTime As String = ""
         Dim arrTemp() As String = Nothing
         Try
@@ -1127,10 +1121,7 @@ Public Class wcForeign
 
     Private Sub PaintGrid()                        'PaintGrid
         Dim Symbol As New clsSymbol
-        Dim symIdx As New clsSymbol
         Dim symComm As New clsSymbol
-        Dim symbx As New clsSymbol
-        Const deep As Integer = 6
         Dim iDeep As Byte
         Dim iSym As Byte
         Try
@@ -1289,7 +1280,6 @@ Public Class wcForeign
         Finally
             Symbol = Nothing
             symComm = Nothing
-            symbx = Nothing
 
         End Try
 
@@ -2487,7 +2477,6 @@ Public Class wcForeign
         ' space on exchange rows. The last matching entry wins. No match, or an empty symbol,
         ' returns "".
         Dim strSymbolName As String = ""
-        Dim bgrid As Boolean
         If Symbol <> "" Then
             Select Case m_ForeignType
                 Case ForeignType.ForeignIndex
