@@ -18,9 +18,9 @@ Public Class wcForeign
     Public Event MouseOverColumn(ByVal strColumn As String)
     Public Event MouseLeaveColumn(ByVal bTooltimActive As Boolean)
 
-    Public WithEvents oGridIndex As clsGridList.clsGridList                        'oGridIndex Format('ForeignIndex.Width,ForeignIndex.Height')
-    Public WithEvents oGridExChg As clsGridList.clsGridList                        'oGridExChange Format('ForeignExChange.Width,ForeignExChang.Height')
-    Public WithEvents oGridComm As clsGridList.clsGridList                         'oGridCommod Format('ForeignCommod.Width,ForeignCommod.Height')
+    Public WithEvents oGridIndex As clsGridList.clsGridList
+    Public WithEvents oGridExChg As clsGridList.clsGridList
+    Public WithEvents oGridComm As clsGridList.clsGridList
     ''' <summary>
     ''' Interval in milliseconds of the flash timers started in DataIn.
     ''' </summary>
@@ -70,15 +70,15 @@ Public Class wcForeign
     ''' <summary>
     ''' Sample texts per column; SetMinColumnWidth measures them to find the minimum column widths.
     ''' </summary>
-    Private arrTextColIndex(0 To 11) As String     'arrTextColIndex Format('ForeignIndex.Width,ForeignIndex.Height')
+    Private arrTextColIndex(0 To 11) As String
     Private arrTextColExChg(0 To 11) As String
     Private arrTextColComm(0 To 11) As String
     ''' <summary>
     ''' Minimum column widths in pixels, measured from the sample texts in the current font.
     ''' </summary>
-    Private arrMinWidthIndex(0 To 11) As Double    'oGridIndex Format('ForeignIndex.Width,ForeignIndex.Height')
-    Private arrMinWidthExChg(0 To 11) As Double    'oGridExChange Format('ForeignExChange.Width,ForeignExChang.Height')
-    Private arrMinWidthComm(0 To 11) As Double     'oGridCommod Format('ForeignCommod.Width,ExChang.Height')
+    Private arrMinWidthIndex(0 To 11) As Double
+    Private arrMinWidthExChg(0 To 11) As Double
+    Private arrMinWidthComm(0 To 11) As Double
     Private m_ToolTip As Boolean = True            'ShowToolTip
     Private m_URL As String                        'URL
     Private m_KeyAuth As String                    'KeyAuthentication
@@ -469,7 +469,6 @@ Public Class wcForeign
 
 #Region "Private Sub Not Event"
 
-    '1 Sub ReSizePictureBox()                      'ReSizePictureBox()
     Private Sub ReSizePictureBox()
         ' Column widths are percentages of each box's own width, but never below the measured
         ' minimum. At 966 pixels the Symbol column gets Round(11 × 966 / 100) = 106. Math.Round
@@ -493,7 +492,6 @@ Public Class wcForeign
         End Try
     End Sub
 
-    '2 Sub DataIn(ByVal Text As String)           'DataIn(ByVal Text As String)
     Public Sub DataIn(ByVal Text As String)
         Dim iRow, intCol As Integer
         Dim DoubleVal As Double
@@ -1003,7 +1001,6 @@ Public Class wcForeign
 
     End Sub
 
-    '4 Sub GetDC()                                 'Sub GetDC()
     Private Sub GetDC()
         ' Makes fresh Graphics objects from the three picture box handles and gives them to the
         ' grids. Every redraw path calls this first, so drawing goes to the current handle. It
@@ -1023,7 +1020,6 @@ Public Class wcForeign
         End Try
     End Sub
 
-    '5 Sub SetHeadTableFormat()                    'SetHeadTableFormat()
     Private Sub SetHeadTableFormat()
         Dim intcol As Byte
         Try
@@ -1056,7 +1052,6 @@ Public Class wcForeign
         End Try
     End Sub
 
-    '6 Function ChkVal(ByVal Val As String) As String        'Function ChkVal(ByVal Val As String) As String
     Private Function ChkVal(ByVal Val As String) As String
         ' Empty or non-numeric text becomes "0", so the CDbl calls after it do not throw on a
         ' missing or bad field. "" comes back only if the check itself throws.
@@ -1806,7 +1801,6 @@ Public Class wcForeign
         End Try
     End Sub
 
-    '8 Sub LoadControl()                           'LoadControl()
     Public Sub LoadControl()
         ' Runs once: bLoaded is set in Finally, so a later call does nothing even if this one
         ' threw. Property setters used before this only store their values; the steps below apply
@@ -1868,7 +1862,7 @@ Public Class wcForeign
 
     Private Sub PictureBox1_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox1.MouseDoubleClick
         Dim Col As Single, Row As Single
-        Dim strText As String       '*iInputOutputC
+        Dim strText As String
         Try
             Select Case m_ForeignType
                 Case ForeignType.ForeignIndex
@@ -1944,7 +1938,7 @@ Public Class wcForeign
 
     Private Sub PictureBox1_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox1.MouseUp
         Dim Col As Single, Row As Single
-        Dim strText As String       '*iInputOutputC
+        Dim strText As String
         Try
             ' Only a non-empty Reference cell in a data row opens, and only while the index grid
             ' is shown. Its text is trimmed before OpenReference.
@@ -2025,7 +2019,7 @@ Public Class wcForeign
 #Region "PictureBox2"
     Private Sub PictureBox2_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox2.MouseDoubleClick
         Dim Col As Single, Row As Single
-        Dim strText As String       '*iInputOutputC
+        Dim strText As String
         Try
             Select Case m_ForeignType
                 Case ForeignType.ForeignExchange
@@ -2090,7 +2084,7 @@ Public Class wcForeign
 
     Private Sub PictureBox2_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox2.MouseUp
         Dim Col As Single, Row As Single
-        Dim strText As String       '*iInputOutputC
+        Dim strText As String
         Try
             Select Case m_ForeignType
                 Case ForeignType.ForeignExchange
@@ -2126,7 +2120,7 @@ Public Class wcForeign
     Private Sub PictureBox3_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox3.MouseDoubleClick
         Dim Col As Single, Row As Single
 
-        Dim strText As String       '*iInputOutputC
+        Dim strText As String
         Try
             Select Case m_ForeignType
                 Case ForeignType.Commod
@@ -2189,7 +2183,7 @@ Public Class wcForeign
 
     Private Sub PictureBox3_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox3.MouseUp
         Dim Col As Single, Row As Single
-        Dim strText As String       '*iInputOutputC
+        Dim strText As String
         Try
             Select Case m_ForeignType
                 Case ForeignType.Commod
