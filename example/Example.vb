@@ -80,7 +80,7 @@ Public Module Example
     Private Sub Quotes_MouseOverColumn(ByVal strColumn As String) Handles Quotes.MouseOverColumn
         Say("MouseOverColumn", strColumn)
     End Sub
-    Private Sub Quotes_MouseLeaveColumn(ByVal bTooltimActive As Boolean) Handles Quotes.MouseLeaveColumn
-        Say("MouseLeaveColumn", bTooltimActive)
+    Private Sub Quotes_MouseLeaveColumn(ByVal bToolTipActive As Boolean) Handles Quotes.MouseLeaveColumn
+        Say("MouseLeaveColumn", bToolTipActive)
     End Sub
 End Module

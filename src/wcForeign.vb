@@ -16,7 +16,7 @@ Public Class wcForeign
     Public Event OpenReference(ByVal Url As String)
     Public Event OpenWith(ByVal Symbol As String)
     Public Event MouseOverColumn(ByVal strColumn As String)
-    Public Event MouseLeaveColumn(ByVal bTooltimActive As Boolean)
+    Public Event MouseLeaveColumn(ByVal bToolTipActive As Boolean)
 
     Public WithEvents oGridIndex As clsGridList.clsGridList
     Public WithEvents oGridExChg As clsGridList.clsGridList
@@ -474,17 +474,17 @@ Public Class wcForeign
         ' minimum. At 966 pixels the Symbol column gets Round(11 × 966 / 100) = 106. Math.Round
         ' rounds halves to even.
         Dim intcol As Double
-        Dim WidthIdx, WidthExh, WidthComm As Double
+        Dim WidthIdx, WidthExChg, WidthComm As Double
         Try
             For intcol = 1 To arrColName.Length - 1
                 WidthComm = Round(arrColWidth(intcol) * PictureBox3.Width / 100)
                 WidthIdx = Round(arrColWidth(intcol) * PictureBox1.Width / 100)
-                WidthExh = Round(arrColWidth(intcol) * PictureBox2.Width / 100)
+                WidthExChg = Round(arrColWidth(intcol) * PictureBox2.Width / 100)
                 If WidthIdx < arrMinWidthIndex(intcol) Then WidthIdx = arrMinWidthIndex(intcol)
                 If WidthComm < arrMinWidthComm(intcol) Then WidthComm = arrMinWidthComm(intcol)
-                If WidthExh < arrMinWidthExChg(intcol) Then WidthExh = arrMinWidthExChg(intcol)
+                If WidthExChg < arrMinWidthExChg(intcol) Then WidthExChg = arrMinWidthExChg(intcol)
                 oGridIndex.ColumnWidth(intcol) = WidthIdx
-                oGridExChg.ColumnWidth(intcol) = WidthExh
+                oGridExChg.ColumnWidth(intcol) = WidthExChg
                 oGridComm.ColumnWidth(intcol) = WidthComm
             Next
         Catch ex As Exception
@@ -755,7 +755,7 @@ Public Class wcForeign
                 For iRow = 2 To oGridIndex.Rows
                     SymbolInGrid = Trim(oGridIndex.TextMatrix(iRow, 1))
                     ArrValue = "0"
-                    Dim arr(), ary() As String
+                    Dim arrText(), arrFields() As String
                     Dim Open_IU As Double = 0
                     ' Open_IU is read again for each row scanned. Only whether it is zero matters
                     ' below.
@@ -781,13 +781,13 @@ Public Class wcForeign
                             End If
                             ' The part after the first comma is split on ";". Text without a comma
                             ' throws here, and the error is reported through SendErrorMsg.
-                            arr = Split(Text, ",")
-                            ary = Split(arr(1), ";")
+                            arrText = Split(Text, ",")
+                            arrFields = Split(arrText(1), ";")
                             ' With 17 fields or fewer, High and Low are kept as a running range
                             ' from the grid. A Close of 1505 above a shown High of 1502 raises
                             ' High to 1505. A Low of 0 or below counts as unset and is replaced by
                             ' Close. A zero message Open clears both.
-                            If ary.Length <= 17 Then
+                            If arrFields.Length <= 17 Then
                                 If Open_IU <> 0 Then
                                     .High = ChkVal(oGridIndex.TextMatrix(iRow, 4))
                                     If CDbl(.Close) >= CDbl(.High) Then
@@ -2475,24 +2475,24 @@ Public Class wcForeign
             Select Case m_ForeignType
                 Case ForeignType.ForeignIndex
                     strSymbolName = ""
-                    For Each idxx As clsSymbol In oListIndex.Symbols
-                        If idxx.Symbol = Trim(Symbol) Then
-                            strSymbolName = idxx.Name
+                    For Each oSymbol As clsSymbol In oListIndex.Symbols
+                        If oSymbol.Symbol = Trim(Symbol) Then
+                            strSymbolName = oSymbol.Name
                         End If
                     Next
 
                 Case ForeignType.ForeignExchange
                     strSymbolName = ""
-                    For Each exchgg As clsSymbol In oListExChg.Symbols
-                        If exchgg.Symbol = Trim(Symbol) Then
-                            strSymbolName = exchgg.Name
+                    For Each oSymbol As clsSymbol In oListExChg.Symbols
+                        If oSymbol.Symbol = Trim(Symbol) Then
+                            strSymbolName = oSymbol.Name
                         End If
                     Next
                 Case ForeignType.Commod
                     strSymbolName = ""
-                    For Each Commo As clsSymbol In oListComm.Symbols
-                        If Commo.Symbol = Trim(Symbol) Then
-                            strSymbolName = Commo.Name
+                    For Each oSymbol As clsSymbol In oListComm.Symbols
+                        If oSymbol.Symbol = Trim(Symbol) Then
+                            strSymbolName = oSymbol.Name
                         End If
                     Next
             End Select
