@@ -596,7 +596,7 @@ Public Class wcForeign
                                 If CDbl(ArrValue) = 0 Then
                                     KeyColor = NoChgColor
                                 Else
-                                    KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.00"), CDbl(ArrValue).ToString("#,##0.00"))
+                                    KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.00"), CDbl(ArrValue).ToString("#,##0.00"))
                                 End If
                                 RefreshFontColorIndex(iRow, intCol, KeyColor)
                             Next
@@ -668,7 +668,7 @@ Public Class wcForeign
                                 If CDbl(ArrValue) = 0 Then
                                     KeyColor = NoChgColor
                                 Else
-                                    KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.0000"), CDbl(ArrValue).ToString("#,##0.0000"))
+                                    KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.0000"), CDbl(ArrValue).ToString("#,##0.0000"))
                                 End If
                                 RefreshFontColorExchange(iRow, intCol, KeyColor)
                             Next
@@ -738,7 +738,7 @@ Public Class wcForeign
                                 If CDbl(ArrValue) = 0 Then
                                     KeyColor = NoChgColor
                                 Else
-                                    KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.00"), CDbl(ArrValue).ToString("#,##0.00"))
+                                    KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.00"), CDbl(ArrValue).ToString("#,##0.00"))
                                 End If
                                 RefreshFontColorCommod(iRow, intCol, KeyColor)
                             Next
@@ -853,10 +853,10 @@ Public Class wcForeign
                                     If CDbl(ArrValue) = 0 Then
                                         KeyColor = NoChgColor
                                     Else
-                                        KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.00"), CDbl(ArrValue).ToString("#,##0.00"))
+                                        KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.00"), CDbl(ArrValue).ToString("#,##0.00"))
                                     End If
                                 Else
-                                    KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.00"), CDbl(ArrValue).ToString("#,##0.00"))
+                                    KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.00"), CDbl(ArrValue).ToString("#,##0.00"))
                                 End If
                                 RefreshFontColorIndex(iRow, intCol, KeyColor)
                             Next
@@ -1437,7 +1437,7 @@ Public Class wcForeign
                 If DoubleVal = 0 Then
                     KeyColor = m_NoChgColor
                 Else
-                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.00"), CDbl(DoubleVal).ToString("#,##0.00"))
+                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.00"), DoubleVal.ToString("#,##0.00"))
                 End If
                 oGridIndex.ForeColorMatrix(iRow, 1) = KeyColor
                 oGridIndex.ForeColorMatrix(iRow, 7) = KeyColor
@@ -1448,7 +1448,7 @@ Public Class wcForeign
                     If DoubleVal = 0 Then
                         KeyColor = NoChgColor
                     Else
-                        KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.00"), CDbl(DoubleVal).ToString("#,##0.00"))
+                        KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.00"), DoubleVal.ToString("#,##0.00"))
                     End If
                     oGridIndex.ForeColorMatrix(iRow, intCol) = KeyColor
                 Next
@@ -1463,7 +1463,7 @@ Public Class wcForeign
                 If DoubleVal = 0 Then
                     KeyColor = m_NoChgColor
                 Else
-                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.0000"), CDbl(DoubleVal).ToString("#,##0.0000"))
+                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.0000"), DoubleVal.ToString("#,##0.0000"))
                 End If
 
                 oGridExChg.ForeColorMatrix(iRow, 1) = KeyColor
@@ -1475,7 +1475,7 @@ Public Class wcForeign
                     If DoubleVal = 0 Then
                         KeyColor = m_NoChgColor
                     Else
-                        KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.0000"), CDbl(DoubleVal).ToString("#,##0.0000"))
+                        KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.0000"), DoubleVal.ToString("#,##0.0000"))
                     End If
                     oGridExChg.ForeColorMatrix(iRow, intCol) = KeyColor
                 Next
@@ -1490,7 +1490,7 @@ Public Class wcForeign
                 If DoubleVal = 0 Then
                     KeyColor = m_NoChgColor
                 Else
-                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.00"), CDbl(DoubleVal).ToString("#,##0.00"))
+                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.00"), DoubleVal.ToString("#,##0.00"))
                 End If
                 oGridComm.ForeColorMatrix(iRow, 1) = KeyColor
                 oGridComm.ForeColorMatrix(iRow, 7) = KeyColor
@@ -1501,7 +1501,7 @@ Public Class wcForeign
                     If DoubleVal = 0 Then
                         KeyColor = NoChgColor
                     Else
-                        KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.00"), CDbl(DoubleVal).ToString("#,##0.00"))
+                        KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.00"), DoubleVal.ToString("#,##0.00"))
                     End If
                     oGridComm.ForeColorMatrix(iRow, intCol) = KeyColor
                 Next
@@ -1530,7 +1530,7 @@ Public Class wcForeign
                 If DoubleVal = 0 Then
                     KeyColor = m_NoChgColor
                 Else
-                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.00"), CDbl(DoubleVal).ToString("#,##0.00"))
+                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.00"), DoubleVal.ToString("#,##0.00"))
                 End If
 
                 '1 Symbol
@@ -1545,7 +1545,7 @@ Public Class wcForeign
                     If DoubleVal = 0 Then
                         KeyColor = NoChgColor
                     Else
-                        KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.00"), CDbl(DoubleVal).ToString("#,##0.00"))
+                        KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.00"), DoubleVal.ToString("#,##0.00"))
                     End If
                     Call RefreshFontColorCommod(iRow, intCol, KeyColor)
                 Next
@@ -1573,7 +1573,7 @@ Public Class wcForeign
                 If DoubleVal = 0 Then
                     KeyColor = m_NoChgColor
                 Else
-                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.0000"), CDbl(DoubleVal).ToString("#,##0.0000"))
+                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.0000"), DoubleVal.ToString("#,##0.0000"))
                 End If
 
                 '1 Symbol
@@ -1588,7 +1588,7 @@ Public Class wcForeign
                     If DoubleVal = 0 Then
                         KeyColor = m_NoChgColor
                     Else
-                        KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.0000"), CDbl(DoubleVal).ToString("#,##0.0000"))
+                        KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.0000"), DoubleVal.ToString("#,##0.0000"))
                     End If
                     Call RefreshFontColorExchange(iRow, intCol, KeyColor)
                 Next
@@ -1617,7 +1617,7 @@ Public Class wcForeign
                 If DoubleVal = 0 Then
                     KeyColor = m_NoChgColor
                 Else
-                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.00"), CDbl(DoubleVal).ToString("#,##0.00"))
+                    KeyColor = GetCompareColor(CDbl(0).ToString("#,##0.00"), DoubleVal.ToString("#,##0.00"))
                 End If
 
                 '1 Symbol
@@ -1632,7 +1632,7 @@ Public Class wcForeign
                     If DoubleVal = 0 Then
                         KeyColor = m_NoChgColor
                     Else
-                        KeyColor = GetCompareColor(CDbl(DoubleCompValue).ToString("#,##0.00"), CDbl(DoubleVal).ToString("#,##0.00"))
+                        KeyColor = GetCompareColor(DoubleCompValue.ToString("#,##0.00"), DoubleVal.ToString("#,##0.00"))
                     End If
                     Call RefreshFontColorIndex(iRow, intCol, KeyColor)
                 Next
