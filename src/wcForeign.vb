@@ -915,9 +915,6 @@ Public Class wcForeign
         Try
             GetDC()
             'Check Valude IsNumeric Grid Name
-            ValueOld = 0
-            ValueFormat = 0
-
             ValueOld = oGridIndex.TextMatrix(Row, Col)
             If IsNumeric(ValueOld) = True Then
                 ValueOld = CDbl(ValueOld).ToString("#,##0.00")
@@ -946,9 +943,6 @@ Public Class wcForeign
         Dim ValueFormat As String
         Try
             GetDC()
-            ValueOld = 0
-            ValueFormat = 0
-
             ValueOld = oGridComm.TextMatrix(Row, Col)
             If IsNumeric(ValueOld) = True Then
                 ValueOld = CDbl(ValueOld).ToString("#,##0.00")
@@ -978,9 +972,6 @@ Public Class wcForeign
         Dim ValueFormat As String
         Try
             GetDC()
-            ValueOld = 0
-            ValueFormat = 0
-
             ValueOld = oGridExChg.TextMatrix(Row, Col)
             If IsNumeric(ValueOld) = True Then
                 ValueOld = CDbl(ValueOld).ToString("#,##0.0000")
@@ -1284,7 +1275,6 @@ Public Class wcForeign
         ' Colours column 9 in every data row of all three grids.
         Dim cRows As Byte
         Try
-            cRows = 0
             For cRows = 2 To oGridIndex.Rows
                 RefreshFontColorIndex(cRows, 9, m_DateTimeColor)
             Next
@@ -1303,7 +1293,6 @@ Public Class wcForeign
         Dim cRows As Byte
 
         Try
-            cRows = 0
             For cRows = 2 To oGridIndex.Rows
                 RefreshFontColorIndex(cRows, 10, m_NormalColor)
                 RefreshFontColorIndex(cRows, 11, m_NormalColor)
@@ -1326,7 +1315,6 @@ Public Class wcForeign
         Dim cRows As Byte
 
         Try
-            cRows = 0
             For cRows = 2 To oGridIndex.Rows
                 RefreshFontColorIndex(cRows, 2, m_PrevColor)
             Next
@@ -1387,7 +1375,6 @@ Public Class wcForeign
 
             ' Column 6 is the cell DataIn flashes, with m_BgColor as its base colour, so its
             ' per-cell back colour follows the background too.
-            cRows = 0
             For cRows = 2 To oGridIndex.Rows
                 oGridIndex.BackColorMatrix(cRows, 6) = m_BgColor
             Next
@@ -2474,7 +2461,6 @@ Public Class wcForeign
         If Symbol <> "" Then
             Select Case m_ForeignType
                 Case ForeignType.ForeignIndex
-                    strSymbolName = ""
                     For Each oSymbol As clsSymbol In oListIndex.Symbols
                         If oSymbol.Symbol = Trim(Symbol) Then
                             strSymbolName = oSymbol.Name
@@ -2482,14 +2468,12 @@ Public Class wcForeign
                     Next
 
                 Case ForeignType.ForeignExchange
-                    strSymbolName = ""
                     For Each oSymbol As clsSymbol In oListExChg.Symbols
                         If oSymbol.Symbol = Trim(Symbol) Then
                             strSymbolName = oSymbol.Name
                         End If
                     Next
                 Case ForeignType.Commod
-                    strSymbolName = ""
                     For Each oSymbol As clsSymbol In oListComm.Symbols
                         If oSymbol.Symbol = Trim(Symbol) Then
                             strSymbolName = oSymbol.Name
