@@ -3,7 +3,7 @@ Imports prjForeign
 Imports Xunit
 
 ''' <summary>
-''' Jobs 2 and 3: broadcast messages through DataIn.
+''' Broadcast messages through DataIn.
 ''' </summary>
 Public Class DataInTests
 

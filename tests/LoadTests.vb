@@ -7,7 +7,7 @@ Imports prjForeign
 Imports Xunit
 
 ''' <summary>
-''' Jobs 1, 6 and 11: the lists from the quote service, the connection settings, and the errors.
+''' The lists from the quote service, the connection settings, and the errors.
 ''' </summary>
 Public Class LoadTests
 

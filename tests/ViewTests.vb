@@ -5,7 +5,7 @@ Imports prjForeign
 Imports Xunit
 
 ''' <summary>
-''' Jobs 4, 5, 7, 8, 9 and 10: the grids as the host shows them.
+''' The grids as the host shows them.
 ''' </summary>
 Public Class ViewTests
 
