@@ -24,18 +24,18 @@ Public Class wcForeign
     ''' <summary>
     ''' Interval in milliseconds of the flash timers started in DataIn.
     ''' </summary>
-    Dim m_Interval As Integer = 1000                        'm_Interval
+    Dim m_Interval As Integer = 1000
     Private bLoaded As Boolean                              'Variable For Check Form Loaded
     ''' <summary>
     ''' Column widths in percent of the box width, indexed like arrColName. Entry 0 is unused, and
     ''' the rest sum to 100.
     ''' </summary>
-    Dim arrColWidth() As Double = {0, 11, 8, 8, 8, 8, 8, 5, 6, 8, 12, 18}        'arrColWidth
+    Dim arrColWidth() As Double = {0, 11, 8, 8, 8, 8, 8, 5, 6, 8, 12, 18}
     ''' <summary>
     ''' Column order used by every numeric column index in this class: 1 Symbol, 2 Prev, 3 Open, 4
     ''' High, 5 Low, 6 Close, 7 Chg, 8 %Chg, 9 time, 10 Holiday, 11 Reference.
     ''' </summary>
-    Dim arrColName() As String = {"Head", "Symbol", "Prev", "Open", "High", "Low", "Close", "Chg", "%Chg", "EndOfDay", "Holiday", "Reference"}   'arrColName
+    Dim arrColName() As String = {"Head", "Symbol", "Prev", "Open", "High", "Low", "Close", "Chg", "%Chg", "EndOfDay", "Holiday", "Reference"}
 
     Private WithEvents wsIndex As New OnlineAsset.Libraries.WebService.wsRef.Service               'Web Services Foreign Index
     Private WithEvents wsExChg As New OnlineAsset.Libraries.WebService.wsRef.Service               'Web Services Foreign ExChange
@@ -104,7 +104,7 @@ Public Class wcForeign
     ''' <summary>
     ''' Removed from incoming FRIDX symbols before they are matched with grid rows.
     ''' </summary>
-    Public SymbolPrefixForeignIndex As String = ""  'SymbolPrefixForeignIndex
+    Public SymbolPrefixForeignIndex As String = ""
     Dim oMsg As New OnlineAsset.Libraries.BroadcastMsg.Message
     Public oGlobalCulture As New System.Globalization.CultureInfo("en-GB")
 
@@ -233,7 +233,7 @@ Public Class wcForeign
         End Set
     End Property
 
-    Public WriteOnly Property SetMyTimeOut() As Integer 'Integer
+    Public WriteOnly Property SetMyTimeOut() As Integer
         Set(ByVal value As Integer)
             wsIndex.Timeout = value
             wsExChg.Timeout = value
@@ -1105,7 +1105,7 @@ Public Class wcForeign
         End Try
     End Sub
 
-    Private Sub PaintGrid()                        'PaintGrid
+    Private Sub PaintGrid()
         Dim Symbol As New clsSymbol
         Dim symComm As New clsSymbol
         Dim iDeep As Byte
@@ -1403,7 +1403,7 @@ Public Class wcForeign
         oGridComm.FontName = m_FontName
     End Sub
 
-    Private Sub SetFontColor()                     'SetFontColor
+    Private Sub SetFontColor()
         Dim intCol As Single
         Dim KeyColor As System.Drawing.Color
         Dim DoubleVal As Double
@@ -1719,7 +1719,7 @@ Public Class wcForeign
         End Try
     End Sub
 
-    Private Sub SetArrTextColWidth()               'arrTextColWidth
+    Private Sub SetArrTextColWidth()
         ' Only the measured width of these texts is used, through SetMinColumnWidth. Changing a
         ' sample changes that column's minimum width. Index 0 is unused.
         Try
@@ -1767,7 +1767,7 @@ Public Class wcForeign
         End Try
     End Sub
 
-    Private Sub DrawHeadTable()                    'DrawHeadTable()
+    Private Sub DrawHeadTable()
         Dim iCol As Single
 
         ' All three grids take their first widths from PictureBox1; ReSizePictureBox later
@@ -1972,7 +1972,7 @@ Public Class wcForeign
     Private Sub PictureBox1_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles PictureBox1.Resize
         Try
             If bLoaded Then
-                ReSizePictureBox()                      'ReSizePictureBox()
+                ReSizePictureBox()
                 GetDC()
                 PictureBox1.Refresh()
             End If
@@ -2202,7 +2202,7 @@ Public Class wcForeign
     Private Sub PictureBox2_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles PictureBox2.Resize
         Try
             If bLoaded Then
-                ReSizePictureBox()                      'ReSizePictureBox()
+                ReSizePictureBox()
                 GetDC()
                 PictureBox2.Refresh()
             End If
@@ -2214,7 +2214,7 @@ Public Class wcForeign
     Private Sub PictureBox3_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles PictureBox3.Resize
         Try
             If bLoaded Then
-                ReSizePictureBox()                      'ReSizePictureBox()
+                ReSizePictureBox()
                 GetDC()
                 PictureBox3.Refresh()
             End If
@@ -2302,7 +2302,7 @@ Public Class wcForeign
             ' is painted empty or with the records read before the failure. SetFontColor must
             ' follow PaintGrid because it reads back the cell text.
             If FlagGetIndex AndAlso FlagGetExChg AndAlso FlagGetComm Then
-                PaintGrid()                 'PaintGrid
+                PaintGrid()
                 SetFontColor()
             End If
         Catch ex As Exception
