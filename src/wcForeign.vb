@@ -2504,7 +2504,6 @@ Public Class wcForeign
             ElseIf Row > 1 AndAlso Col = 6 AndAlso m_ForeignType = ForeignType.ForeignIndex Then
 
                 PictureBox1.Cursor = Cursors.Default
-                PictureBox1.Cursor = Cursors.Default
 
                 Exit Sub
             ElseIf Row > 1 AndAlso Col = 11 AndAlso m_ForeignType = ForeignType.ForeignIndex Then
